@@ -99,7 +99,7 @@ Public Class ABCom
         comRTSXOnXOff = 3
     End Enum
 
-    Dim m_ScanReadEnable As Boolean
+    Dim ScanReadEnable As Boolean
     Dim m_ScanWriteEnable As Boolean
     Dim m_TriggerSendRecMessageEvent As Boolean = False
 
@@ -147,8 +147,7 @@ Public Class ABCom
     ''' </summary>
     Dim m_Mode As Short = 2
     Dim CModData(500) As Object
-    Dim ModData() As Integer  ' reading response array variable
-    Dim PubPLCType As Short
+    Dim ModData(65535) As Integer  ' reading response array variable
     Dim FloatReadWrite As Boolean = False
     Dim FuncName As String
     Dim MainProgramName As String
@@ -751,7 +750,7 @@ Public Class ABCom
         Dim ANB1 As Short
         If MSComm2.IsOpen = False Then
             MsgBox("Comm port not open")
-            Return WritePLCString = 123
+            Return 123
         End If
         ' Wnext -1 makes a read waiting in ABReadPLCWait give up with 88.
         StopScan = True
@@ -787,7 +786,7 @@ Public Class ABCom
             AnB2(Adat) = 0
             ReadSize = CShort(Adat)
             ioType = 0
-            WritePLCString = WritePLC_Mod(pstr, AnB2, ReadSize, ioType)
+            WritePLCString = ABWritePLC(pstr, AnB2, ReadSize)
             StopScan = False
         End If
 
@@ -977,7 +976,7 @@ Public Class ABCom
     Public Function SetModData(ByRef Address As Object, ByRef MData As Object)
         Dim IOffset As Integer
         IOffset = CInt(Address)
-        ' ModData must already be dimensioned to include Address.
+        ' ModData holds every register address, 0 to 65535.
         ModData(IOffset) = CInt(MData)
     End Function
     ' IOData Subroutine
@@ -1548,9 +1547,9 @@ Public Class ABCom
                                 ' For types other than EnPLC5 the second word of each pair is
                                 ' passed first; EnPLC5 keeps the order of the wire.
                                 If ABDriver.PubPLCType <> 3 Then
-                                    ResponseValue(idat) = LongFloatToDecM(DataRespArr(RespIdx, ReturnedTNS), DataRespArr(RespIdx - 1, ReturnedTNS))
+                                    ResponseValue(idat) = LongFloatToDecMod(DataRespArr(RespIdx, ReturnedTNS), DataRespArr(RespIdx - 1, ReturnedTNS))
                                 Else
-                                    ResponseValue(idat) = LongFloatToDecM(DataRespArr(RespIdx - 1, ReturnedTNS), DataRespArr(RespIdx, ReturnedTNS))
+                                    ResponseValue(idat) = LongFloatToDecMod(DataRespArr(RespIdx - 1, ReturnedTNS), DataRespArr(RespIdx, ReturnedTNS))
                                 End If
 
 
@@ -2084,7 +2083,7 @@ Public Class ABCom
             End If
 
         Else
-            ' This branch builds Str27 only; elem stays 0 and AcknackID stays as initialised.
+            ' This branch builds the body in Str27 only; it is copied into AcknackID below.
             CommandIndx = 0
             Dim LStr As Integer
             Dim FName As String
@@ -2183,18 +2182,34 @@ Public Class ABCom
         End If
 
 
-        ' ind is the number of body bytes collected in AcknackID.
+        ' A body built in Str27 only goes into AcknackID behind DLE STX.
+        If elem = 0 Then
+            AcknackID(0) = 16
+            AcknackID(1) = 2
+            elem = 2
+            For p = 1 To Len(Str27)
+                AcknackID(elem) = Asc(Mid(Str27, p, 1))
+                elem = elem + 1
+            Next
+        End If
+
+        ' ind is the number of bytes collected in AcknackID.
         bufIdx = 0
         ind = 0
         ind = elem
 
         Dim bufa1(125) As Byte
-        ' BCC mode hands Str27 to MakeBCC. CRC mode hands AcknackID and its length to
-        ' MakeBCCBytes2. The tail below is written from bufIdx on, so bufIdx must come back
-        ' pointing past the body.
+        ' MakeBCCBytes2 copies AcknackID into bufa1 with each 16 doubled. The tail below is
+        ' written from bufIdx on, so bufIdx must come back pointing past the body. BCC mode
+        ' replaces the CRC with the BCC of the body, which MakeBCC computes.
         If CommErrorMode = EnMode.EnBCC Then
-
+            MakeBCCBytes2(AcknackID, bufa1, ind, bufIdx, CheckSum1, CheckSum2)
+            Str27 = ""
+            For p = 2 To ind - 1
+                Str27 = Str27 + Chr(AcknackID(p))
+            Next
             MsgBCC = MakeBCC(Str27, AckCksum)
+            CheckSum1 = Asc(AckCksum)
         Else
 
 
@@ -2206,8 +2221,8 @@ Public Class ABCom
         bufIdx = bufIdx
 
 
-        ' The tail is DLE ETX, then CheckSum1 and CheckSum2. bufIdx ends as the total length
-        ' passed to SendBytes.
+        ' The tail is DLE ETX, then CheckSum1 and, in CRC mode, CheckSum2. bufIdx ends as the
+        ' total length passed to SendBytes.
         bufa1(bufIdx) = 16
         bufIdx = bufIdx + 1
 
@@ -2217,8 +2232,10 @@ Public Class ABCom
         bufIdx = bufIdx + 1
 
 
-        bufa1(bufIdx) = CheckSum2
-        bufIdx = bufIdx + 1
+        If CommErrorMode <> EnMode.EnBCC Then
+            bufa1(bufIdx) = CheckSum2
+            bufIdx = bufIdx + 1
+        End If
         ' Stale bytes in either buffer would be read as part of this reply, so both are
         ' cleared before sending.
         MSComm2.DiscardInBuffer()
@@ -2584,9 +2601,9 @@ Public Class ABCom
                         Mqf1 = Mqf1 + 2
 
                         If ABDriver.PubPLCType <> 3 Then
-                            ResponseValueLcl(idxa) = LongFloatToDecM(DataRespArr(Mqf1, LastLclTNS), DataRespArr(Mqf1 - 1, LastLclTNS))
+                            ResponseValueLcl(idxa) = LongFloatToDecMod(DataRespArr(Mqf1, LastLclTNS), DataRespArr(Mqf1 - 1, LastLclTNS))
                         Else
-                            ResponseValueLcl(idxa) = LongFloatToDecM(DataRespArr(Mqf1 - 1, LastLclTNS), DataRespArr(Mqf1, LastLclTNS))
+                            ResponseValueLcl(idxa) = LongFloatToDecMod(DataRespArr(Mqf1 - 1, LastLclTNS), DataRespArr(Mqf1, LastLclTNS))
 
                         End If
                     ElseIf pABMemType = 13 Then
@@ -2608,7 +2625,7 @@ Public Class ABCom
                 End If
                 If FloatType = True Then
                     ' A scalar float replaces the value just stored with words 2 and 1.
-                    ResponseValueLcl = LongFloatToDecM(DataRespArr(2, LastLclTNS), DataRespArr(1, LastLclTNS))
+                    ResponseValueLcl = LongFloatToDecMod(DataRespArr(2, LastLclTNS), DataRespArr(1, LastLclTNS))
                 End If
 
             End If
@@ -2666,7 +2683,7 @@ Public Class ABCom
                     WriteStep = 1
                     For IndxStp = 1 To CInt(ReadSize)
                         CckVal = ABValue(IndxStp)
-                        ActionStat1 = DecToLongFloat(CckVal, DecVal3, DecVal4)
+                        ActionStat1 = DecToLongFloatMod(CckVal, DecVal3, DecVal4)
 
                         If ABDriver.PubPLCType <> 3 Then
                             DataArr1(WriteStep) = DecVal4
@@ -2683,7 +2700,7 @@ Public Class ABCom
                 Else
 
                     CckVal = CSng(ABValue)
-                    ActionStat1 = DecToLongFloat(CckVal, DecVal3, DecVal4)
+                    ActionStat1 = DecToLongFloatMod(CckVal, DecVal3, DecVal4)
                     DataArr1(1) = DecVal4
                     DataArr1(2) = DecVal3
                     ABValue1 = DataArr1
@@ -2700,7 +2717,7 @@ Public Class ABCom
 
 
                             TempReal = ABValue(IndxStp)
-                            SignedIntToLong(TempReal, DecVal1)
+                            SignedIntToLongMod(TempReal, DecVal1)
 
                             ABValue(IndxStp) = DecVal1
 
@@ -2708,7 +2725,7 @@ Public Class ABCom
                     Else
 
                         TempReal = CDbl(ABValue)
-                        SignedIntToLong(TempReal, DecVal1)
+                        SignedIntToLongMod(TempReal, DecVal1)
                         ABValue = DecVal1
 
 
@@ -3136,7 +3153,7 @@ Public Class ABCom
     '   LongFloatToDec Subroutine
     Public Function LongFloatToDec(ByRef dlong1 As Integer, ByRef dlong2 As Integer) As Single
 
-        LongFloatToDec = LongFloatToDecM(dlong1, dlong2)
+        LongFloatToDec = LongFloatToDecMod(dlong1, dlong2)
 
     End Function
     '  ====================================
