@@ -968,7 +968,7 @@ Public Class ABCom
         If NumOfReg = 0 Then NumOfReg = 1
         For IndxStp = 1 To NumOfReg
             Indx = (IndxStp - 1)
-            IOffset = IOffset + Indx
+            IOffset = CInt(Address) + Indx
             MData(IndxStp) = ModData(IOffset)
         Next
     End Function
@@ -983,9 +983,9 @@ Public Class ABCom
 
     Public Sub IOData(ByRef DataArr() As Object, ByRef Size_Renamed As Short)
         Dim IIndx As Short
-        ' DataArr is 1-based and CModData 0-based, so DataArr(1) gets CModData(0).
+        ' DataArr is 1-based and the register table 0-based, so DataArr(1) gets register 0.
         For IIndx = 1 To Size_Renamed
-            DataArr(IIndx) = CModData(IIndx - 1)
+            DataArr(IIndx) = ModData(IIndx - 1)
         Next
     End Sub
     ' DecToLongFloatMod Function
@@ -1383,12 +1383,13 @@ Public Class ABCom
                                 TempIBytes = 5
                                 pvlist = -1
                             End If
-                        ' DLE STX starts collection. The STX byte itself is not stored because
-                        ' the copy step above ran before StxFound was set.
+                        ' DLE STX starts collection and clears the DLE flag. The STX byte itself
+                        ' is not stored because the copy step above ran before StxFound was set.
                         Case 2
                             If TempByte2 = -1 Then
                                 TempByte6 = -1
                                 StxFound = -1
+                                TempByte2 = 0
                             End If
                         ' Any ordinary byte clears the pending DLE flag.
                         Case Else
@@ -2637,7 +2638,7 @@ Public Class ABCom
 
             ' 92 is used only when the wait itself ran out; other failures keep
             ' PLCLastTransStat.
-            If iTmL > 710 Then ABReadPLCWait = 92
+            If iTmL >= 710 Then ABReadPLCWait = 92
 
         End If
         ReadPending = 0
@@ -2850,7 +2851,7 @@ Public Class ABCom
             Dim lcladdr
             lcladdr = ColTagName(Addr)
             If IsNothing(lcladdr) Then
-
+                ReadLockOut = False
                 Return 96
 
             End If
@@ -2934,7 +2935,7 @@ Public Class ABCom
         Else
             idnt = ColTagName(Addr)
             If IsNothing(idnt) Then
-
+                ReadLockOut = False
                 Return 96
 
             End If
@@ -3296,7 +3297,7 @@ Public Class ABCom
             Dim idnt As Object
             idnt = ColTagName(Address)
             If IsNothing(idnt) Then
-
+                ReadLockOut = False
                 ReadPLCNW = 96
                 Exit Function
             End If
@@ -3401,7 +3402,7 @@ Public Class ABCom
 
             idnt = ColTagName(Address)
             If IsNothing(idnt) Then
-
+                ReadLockOut = False
                 ReadDevice = 96
                 Exit Function
             End If
