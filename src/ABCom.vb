@@ -1650,8 +1650,8 @@ Public Class ABCom
         Dim p As Short
 
 
-        ' AcknackID collects the frame from DLE STX on for CRC mode. Str27 holds the body as a
-        ' string for BCC mode.
+        ' AcknackID collects the frame from DLE STX on. Str27 holds the body as a string where a
+        ' branch builds one.
         ReDim AcknackID(100)
         ReDim BccBuf1(100)
         elem = 0
@@ -2200,23 +2200,17 @@ Public Class ABCom
         ind = elem
 
         Dim bufa1(125) As Byte
-        ' MakeBCCBytes2 copies AcknackID into bufa1 with each 16 doubled. The tail below is
-        ' written from bufIdx on, so bufIdx must come back pointing past the body. BCC mode
-        ' replaces the CRC with the BCC of the body, which MakeBCC computes.
+        ' MakeBCCBytes2 copies AcknackID into bufa1 with each 16 doubled and gives its CRC. The
+        ' tail below is written from bufIdx on, so bufIdx must come back pointing past the
+        ' body. BCC mode replaces the CRC with the BCC of the body, which MakeBCC computes.
+        MakeBCCBytes2(AcknackID, bufa1, ind, bufIdx, CheckSum1, CheckSum2)
         If CommErrorMode = EnMode.EnBCC Then
-            MakeBCCBytes2(AcknackID, bufa1, ind, bufIdx, CheckSum1, CheckSum2)
             Str27 = ""
             For p = 2 To ind - 1
                 Str27 = Str27 + Chr(AcknackID(p))
             Next
             MsgBCC = MakeBCC(Str27, AckCksum)
             CheckSum1 = Asc(AckCksum)
-        Else
-
-
-            MakeBCCBytes2(AcknackID, bufa1, ind, bufIdx, CheckSum1, CheckSum2)
-
-
         End If
 
         bufIdx = bufIdx

@@ -257,20 +257,21 @@ Module ABDriver
     ' ColTagName  -----------------------------------
     Public Function ColTagName(ByRef TagName As Object) As Object
         ' The index of the tag in MESS, or Nothing.
-        Dim i As Integer
-        ColTagName = Nothing
-        For i = 1 To UBound(MESS)
-            If StrComp(MESS(i).name, CStr(TagName), CompareMethod.Text) = 0 Then Return i
-        Next
+        ColTagName = FindTag(TagName, False)
     End Function
 
     ' ColTagAddress  -----------------------------------
     Public Function ColTagAddress(ByRef TagAddress As Object) As Object
         ' The index of the first tag with this address, or Nothing.
+        ColTagAddress = FindTag(TagAddress, True)
+    End Function
+
+    ' FindTag  -----------------------------------
+    Private Function FindTag(ByVal Key As Object, ByVal ByAddress As Boolean) As Object
         Dim i As Integer
-        ColTagAddress = Nothing
+        FindTag = Nothing
         For i = 1 To UBound(MESS)
-            If StrComp(MESS(i).REGAB, CStr(TagAddress), CompareMethod.Text) = 0 Then Return i
+            If StrComp(If(ByAddress, MESS(i).REGAB, MESS(i).name), CStr(Key), CompareMethod.Text) = 0 Then Return i
         Next
     End Function
 
