@@ -3069,7 +3069,7 @@ Public Class ABCom
                 Dim idnt As Object
                 idnt = ColTagName(pstr)
                 If IsNothing(idnt) Then
-
+                    ReadLockOut = False : Wnext = 0
                     WritePLC = 0
                     Exit Function
                 End If
@@ -3121,7 +3121,7 @@ Public Class ABCom
                 Dim idnt As Object
                 idnt = ColTagName(pstr)
                 If IsNothing(idnt) Then
-
+                    ReadLockOut = False : Wnext = 0
                     WriteStringPLC = 0
                     Exit Function
                 End If

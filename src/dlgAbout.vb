@@ -26,9 +26,11 @@ Public Class dlgAbout
     End Sub
 
     Private Sub dlgAbout_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Me.Text = "About " & My.Application.Info.ProductName
-        Me.LabelProduct.Text = My.Application.Info.ProductName
-        Me.LabelVersion.Text = "Version " & My.Application.Info.Version.ToString
+        ' The control's own assembly, not the program that shows the box.
+        Dim Info As New ApplicationServices.AssemblyInfo(GetType(dlgAbout).Assembly)
+        Me.Text = "About " & Info.ProductName
+        Me.LabelProduct.Text = Info.ProductName
+        Me.LabelVersion.Text = "Version " & Info.Version.ToString
     End Sub
 
 End Class

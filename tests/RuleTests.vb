@@ -94,6 +94,10 @@ Public Class RuleTests
         Using b As New Bench
             Dim Value(1) As Double
             Assert.Equal(96S, b.Com.ReadPLC("NoSuchTag", Value, 1))
+            Assert.Equal(0S, b.Com.WritePLC("NoSuchTag", {0, 5}, 1))
+            Assert.Equal(0S, b.Com.WriteStringPLC("NoSuchTag", {"", "A"}, 1))
+            Assert.Equal(-1S, b.Com.ReadPLC("N7:99", Value, 1))
+            Assert.Equal(0.0, Value(1))
             Assert.Equal(98S, b.Com.ReadPLC("N10:0", Value, 1))
             Assert.Equal(98S, b.Com.ReadPLC("N7:300", Value, 1))
             Assert.NotEqual(-1S, b.Com.ReadPLC("X7:0", Value, 1))
