@@ -1204,11 +1204,16 @@ Public Class ABCom
 
     End Sub
     ''' <summary>
-    ''' SerialPort raises this on a worker thread, not the UI thread.
+    ''' SerialPort raises this on a worker thread. Once the control has a window, it is handed
+    ''' on to that window's thread, so the reply and the events are handled there.
     ''' </summary>
     Private Sub MSComm2_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles MSComm2.DataReceived
         Dim BytesRead As Integer
         Dim rcvString1 As String
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(New System.IO.Ports.SerialDataReceivedEventHandler(AddressOf MSComm2_DataReceived), sender, e)
+            Exit Sub
+        End If
         ' In frame mode a threshold of 500 stops further DataReceived events while
         ' ReadMRegResp reads the port directly. DisplayReply or the next LclReadPLC lowers it
         ' again.
@@ -1427,6 +1432,7 @@ Public Class ABCom
                     DisplayReply = TempIBytes
                     RespStr = "ERRORWaitForPLCReply"
                     ABResult(ReturnedTNS) = TempIBytes
+                    Exit Function
                 End If
                 [CSByte](vpind) = ReadArr(0)
                 NewListByte(cellcnt + 1) = [CSByte](vpind)
@@ -2248,9 +2254,8 @@ Public Class ABCom
     End Sub
     ' ReadMRegRespMod Subroutine
     Private Sub ReadMRegResp()
-        ' This runs from MSComm2_DataReceived, which SerialPort raises on a worker thread
-        ' rather than the UI thread. CommCompleteEx handlers raised here run on that thread
-        ' too.
+        ' This runs from MSComm2_DataReceived, on the thread of the control's window once it
+        ' has one. CommCompleteEx handlers raised here run on that thread too.
         Dim OpStatus As Short
         Dim TempIBytes As Short = 0
         Dim xbytes As Object
@@ -2852,10 +2857,10 @@ Public Class ABCom
             CL = MESS(lcladdr).REGAB
 
         End If
-        ' Any address containing "ST", in any case, is read into IAddrA, and the result is
-        ' written back into Addr, replacing the caller's string. Tag names containing those
-        ' letters take this path too.
-        If InStr(UCase(Addr), "ST") > 0 Then
+        ' Any address containing "ST", in any case, whether given or found for a tag name, is
+        ' read into IAddrA, and the result is written back into Addr, replacing the caller's
+        ' string.
+        If InStr(UCase(CL), "ST") > 0 Then
             ActStat = Me.ABReadPLC(CL, IAddrA, ReadSize)
 
             Addr = IAddrA
@@ -2973,6 +2978,9 @@ Public Class ABCom
             ' is.
             ActStat = ParseAdd(pstr, ABMemType, ABFileNum, ABStartAdd, ABBit, WI)
             If ActStat <> -1 Then ABReadPLC = ActStat : Exit Function
+            ' A port that throws during the send or wait skips the assignments below, so the
+            ' status is 123, as for a write on a closed port, until a wait returns.
+            ActStat = 123
             If ABMemType = 8 Then FloatType = -1
 
             ' DisplayReply reads these p fields when the reply arrives, so they must be set

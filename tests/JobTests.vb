@@ -75,8 +75,12 @@ Public Class JobTests
             b.Com.WriteStringPLC("ST9:1", {"", "Pump"}, 1)
             b.Settle()
             b.Completed.Clear()
+            Dim Threads As New List(Of Integer)
+            AddHandler b.Com.CommCompleteEx, Sub() Threads.Add(Threading.Thread.CurrentThread.ManagedThreadId)
             Assert.Equal(0S, b.Com.ReadPLCNW("N7:30", Nothing, 2))
             Assert.True(b.WaitFor(Function() b.Completed.Count = 1))
+            ' The event comes on the thread of the form that holds the control.
+            Assert.Equal({Threading.Thread.CurrentThread.ManagedThreadId}, Threads)
             Assert.Equal({"", -1S}, {b.Completed(0)(3), b.Completed(0)(4)})
             Assert.Equal({7.0, 9.0}, {b.Com.ReadData(1), b.Com.ReadData(2)})
             Assert.Equal("", b.Com.ReadErrors())
@@ -119,6 +123,12 @@ Public Class JobTests
             Dim Value(1) As Double
             Assert.Equal(-1S, b.Com.ReadPLC("Count", Value, 1))
             Assert.Equal(77.0, Value(1))
+            ' A tag's name that holds the letters ST names a word all the same.
+            ABDriver.MESS(1).name = "Stock"
+            Dim Name As String = "Stock"
+            Dim Stock(1) As Double
+            Assert.Equal(-1S, b.Com.ReadPLC(Name, Stock, 1))
+            Assert.Equal({"Stock", 77.0}, {Name, Stock(1)})
         End Using
     End Sub
 

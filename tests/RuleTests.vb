@@ -103,6 +103,8 @@ Public Class RuleTests
             Assert.NotEqual(-1S, b.Com.ReadPLC("X7:0", Value, 1))
         End Using
         Using Closed As New Bench(Open:=False)
+            Dim Value(1) As Double
+            Assert.Equal(123S, Closed.Com.ReadPLC("N7:0", Value, 1))
             Assert.Equal(0S, Closed.Com.WritePLC("N7:0", {0, 1}, 1))
             Using Watch As New DialogWatch(Closed.Host)
                 Assert.Equal(123S, Closed.Com.WritePLCString("N7:0", "A"))
