@@ -1,11 +1,5 @@
-Imports System
-Imports System.Timers
 Imports VB = Microsoft.VisualBasic
-Imports System.Type
 Imports System.Text
-Imports System.Runtime.InteropServices
-Imports System.IO.Ports
-Imports System.Data
 
 <System.Drawing.ToolboxBitmap(GetType(ABCom), "ABComNet.bmp")> _
 Public Class ABCom
@@ -218,7 +212,7 @@ Public Class ABCom
     Dim ModemInitMode As Boolean
     Dim StartTme As Double
 
-    ' Class_Initialize Event -------------------------------------------------------
+    ' ModCom_Load Event -------------------------------------------------------
     Private Sub ModCom_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' DLE STX, DLE ETX and DLE ACK as two-character strings for SendString.
@@ -283,7 +277,7 @@ Public Class ABCom
 
 
 
-    ' DataCommBusyPropertySet -----------------------------------
+    ' DataCommBusyProperty -----------------------------------
     Public Property DataCommBusy() As Boolean
         Get
             ' The control is busy while any read or write flag is set; the getter recomputes
@@ -308,7 +302,7 @@ Public Class ABCom
         End Set
     End Property
 
-    ' CommPortCommProperty -----------------------------------
+    ' CommPortProperty -----------------------------------
     <System.ComponentModel.Description("Comm port name "), _
      System.ComponentModel.Editor(GetType(SelectedEditor), GetType(System.Drawing.Design.UITypeEditor)), _
      System.ComponentModel.Category("Settings for Comm Port")> _
@@ -445,7 +439,7 @@ Public Class ABCom
             RaiseEvent SettingsChange()
         End Set
     End Property
-    ' DtrEnableProperty
+    ' CommDTREnableProperty
     Public Property CommDTREnable() As Boolean
         Get
             CommDTREnable = MSComm2.DtrEnable
@@ -468,7 +462,7 @@ Public Class ABCom
             m_Settings = New_Settings
         End Set
     End Property
-    ' RtsEnableProperty
+    ' CommRTSEnableProperty
     Public Property CommRTSEnable() As Boolean
         Get
             CommRTSEnable = MSComm2.RtsEnable
@@ -805,7 +799,7 @@ Public Class ABCom
 
     End Function
 
-    ' LongFloatToDenModMod  -----------------------------------
+    ' LongFloatToDecMod  -----------------------------------
     Public Function LongFloatToDecMod(ByRef dlong1 As Integer, ByRef dlong2 As Integer) As Single
         ' Rebuilds an IEEE 754 single from two 16-bit words, dlong1 high and dlong2 low, by
         ' summing powers of two. Both words zero return 0. The implicit leading 1 is always
@@ -928,7 +922,7 @@ Public Class ABCom
         Next kp
         MakeLRCBytes = (StoreLRC * -1) And 255
     End Function
-    ' ReceiveCommMod  -----------------------------------
+    ' ReceiveComm  -----------------------------------
     Public Function ReceiveComm()
         Dim cRead As Object
         ' ReadByte blocks until a byte arrives and throws TimeoutException after the 500 ms
@@ -944,7 +938,7 @@ Public Class ABCom
     Private Sub WriteQuePLC(ByRef qBuffAddress As Object, ByRef qBuffValue As Integer)
 
     End Sub
-    ' ReadModSlvRespQue  -----------------------------------
+    ' ReadModSlvResp  -----------------------------------
     Private Sub ReadModSlvResp()
 
     End Sub
@@ -2252,7 +2246,7 @@ Public Class ABCom
         SendBytes(Temp1, bufa1, bufIdx)
 
     End Sub
-    ' ReadMRegRespMod Subroutine
+    ' ReadMRegResp Subroutine
     Private Sub ReadMRegResp()
         ' This runs from MSComm2_DataReceived, on the thread of the control's window once it
         ' has one. CommCompleteEx handlers raised here run on that thread too.
@@ -3153,7 +3147,7 @@ Public Class ABCom
 
 
     End Function
-    '   LongFloatToDec Subroutine
+    '   LongFloatToDec Function
     Public Function LongFloatToDec(ByRef dlong1 As Integer, ByRef dlong2 As Integer) As Single
 
         LongFloatToDec = LongFloatToDecMod(dlong1, dlong2)
