@@ -136,10 +136,7 @@ Public Class ABCom
     Dim ModBusModePub As Short
     Dim g(10) As Tags
     Dim LastLclTNS As Integer
-    ''' <summary>
-    ''' 2 is EnMode.EnCRC, so frames start in CRC mode.
-    ''' </summary>
-    Dim m_Mode As Short = 2
+    Dim m_Mode As Short = EnMode.EnCRC
     Dim CModData(500) As Object
     Dim ModData(65535) As Integer  ' reading response array variable
     Dim FloatReadWrite As Boolean = False
@@ -1419,7 +1416,7 @@ Public Class ABCom
             ' In CRC mode one more byte is read as the second check byte. With n bytes between
             ' DLE STX and DLE ETX, cellcnt is n + 2 (data, ETX, first check byte). The two
             ' check bytes sit at cellcnt and cellcnt + 1.
-            If CommErrorMode = 2 Then
+            If CommErrorMode = EnMode.EnCRC Then
                 vpind = vpind + 1
                 TempIBytes = GetByte(ReadArr, ByteCnt)
                 If TempIBytes <> -1 Then
@@ -1490,7 +1487,7 @@ Public Class ABCom
                     If cellcnt > 9 Then
                         ' EnUltra5000 replies carry extra bytes before the data. Words start
                         ' at byte 11 for memory type 7 and at byte 12 for type 8.
-                        If ABDriver.PubPLCType = 4 Then
+                        If ABDriver.PubPLCType = EnPLCType.EnUltra5000 Then
 
                             If pABMemType = 7 Then DataStart = 11
                             If pABMemType = 8 Then DataStart = 12
@@ -1547,7 +1544,7 @@ Public Class ABCom
                                 RespIdx = RespIdx + 2
                                 ' For types other than EnPLC5 the second word of each pair is
                                 ' passed first; EnPLC5 keeps the order of the wire.
-                                If ABDriver.PubPLCType <> 3 Then
+                                If ABDriver.PubPLCType <> EnPLCType.EnPLC5 Then
                                     ResponseValue(idat) = LongFloatToDecMod(DataRespArr(RespIdx, ReturnedTNS), DataRespArr(RespIdx - 1, ReturnedTNS))
                                 Else
                                     ResponseValue(idat) = LongFloatToDecMod(DataRespArr(RespIdx - 1, ReturnedTNS), DataRespArr(RespIdx, ReturnedTNS))
@@ -1742,7 +1739,7 @@ Public Class ABCom
         End If
         ' EnSLC500 and EnMicroLogix use the binary frame in AcknackID; EnPLC5 and EnUltra5000
         ' take the branch further down.
-        If ABDriver.PubPLCType <> 3 And ABDriver.PubPLCType <> 4 Then
+        If ABDriver.PubPLCType <> EnPLCType.EnPLC5 And ABDriver.PubPLCType <> EnPLCType.EnUltra5000 Then
             If ABWrite = 0 Then
 
                 ' The header is DLE STX, PLCAdd, PLCNode, function 15, block id 0, TNS low and
@@ -1924,7 +1921,7 @@ Public Class ABCom
                     ElseIf FileT <> 133 Then
                         ' Word values go low byte first, so 308 sends 52 then 1. Values must
                         ' be in 0 to 65535; ABWritePLC passes type 7 values through
-                        ' SignedIntToLong first.
+                        ' SignedIntToLongMod first.
                         For p = 1 To ReadSize
 
                             Str27 = Str27 + Chr(Value(p) Mod 256) + Chr(Value(p) \ 256)
@@ -2091,7 +2088,7 @@ Public Class ABCom
 
             LStr = ReadSize
 
-            If ABDriver.PubPLCType <> 4 Then
+            If ABDriver.PubPLCType <> EnPLCType.EnUltra5000 Then
                 ' Text addresses look like this: file 7, start 10 of letter "N" becomes Chr(0)
                 ' & "$N7:10" & Chr(0). Trim$ removes the leading space Str$ puts before a
                 ' positive number. EnUltra5000 sends 7, 0, file and start as single bytes, so
@@ -2103,7 +2100,7 @@ Public Class ABCom
 
             If ABWrite = 0 Then
 
-                If ABDriver.PubPLCType = 4 Then
+                If ABDriver.PubPLCType = EnPLCType.EnUltra5000 Then
                     Stat = 104
                     ' EnUltra5000 reads send an element count, so the byte count is divided
                     ' back by the element size.
@@ -2143,12 +2140,12 @@ Public Class ABCom
                     Dim Fvalue As Double
                     Fvalue = Value(1)
                     If VB.IsArray(Value) Then
-                        If ABDriver.PubPLCType = 4 Then Stat = 103
+                        If ABDriver.PubPLCType = EnPLCType.EnUltra5000 Then Stat = 103
                         Str27 = Chr(PLC_Adr) + Chr(MachAdr) + Chr(FuncType) + Chr(BlkId) + Chr(TNS Mod 256) + Chr(TNS \ 256) + _
                             Chr(Stat) + Chr(0) + Chr(0) + Chr(LStr Mod 256) + Chr(LStr \ 256) + FName
 
 
-                        If ABDriver.PubPLCType = 4 Then
+                        If ABDriver.PubPLCType = EnPLCType.EnUltra5000 Then
                             ' Files 7 and 8 get a fixed byte sequence between the address and
                             ' the data.
                             If ABFileNum = 7 Then
@@ -2594,7 +2591,7 @@ Public Class ABCom
                     If FloatType = True Then
                         Mqf1 = Mqf1 + 2
 
-                        If ABDriver.PubPLCType <> 3 Then
+                        If ABDriver.PubPLCType <> EnPLCType.EnPLC5 Then
                             ResponseValueLcl(idxa) = LongFloatToDecMod(DataRespArr(Mqf1, LastLclTNS), DataRespArr(Mqf1 - 1, LastLclTNS))
                         Else
                             ResponseValueLcl(idxa) = LongFloatToDecMod(DataRespArr(Mqf1 - 1, LastLclTNS), DataRespArr(Mqf1, LastLclTNS))
@@ -2669,7 +2666,7 @@ Public Class ABCom
             ReadLockOut = True
             ActionStat = ParseABAdd(pstr, ABMemType, ABFileNum, ABStartAdd, ABBit)
             Dim IndxStp As Short
-            ' Floats become two words each through DecToLongFloat. Except on EnPLC5 the second
+            ' Floats become two words each through DecToLongFloatMod. Except on EnPLC5 the second
             ' output word is stored first, matching the read side. DataArr1 runs to index 220
             ' from 1, so at most 110 floats fit.
             If ABMemType = 8 Then ' write float
@@ -2679,7 +2676,7 @@ Public Class ABCom
                         CckVal = ABValue(IndxStp)
                         ActionStat1 = DecToLongFloatMod(CckVal, DecVal3, DecVal4)
 
-                        If ABDriver.PubPLCType <> 3 Then
+                        If ABDriver.PubPLCType <> EnPLCType.EnPLC5 Then
                             DataArr1(WriteStep) = DecVal4
                             DataArr1(WriteStep + 1) = DecVal3
                         Else
@@ -2702,7 +2699,7 @@ Public Class ABCom
                 End If
 
             Else
-                ' Type 7 values go through SignedIntToLong. ABValue is ByRef, so the caller's
+                ' Type 7 values go through SignedIntToLongMod. ABValue is ByRef, so the caller's
                 ' values are replaced by the converted ones.
                 If ABMemType = 7 Then
 

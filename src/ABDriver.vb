@@ -13,8 +13,8 @@ Module ABDriver
 
     ' PLC type of the frames, EnPLCType as a number.
     Public PubPLCType As Short
-    ' 1 BCC, 2 CRC; Mode copies m_Mode here, which starts at 2.
-    Public CommErrorMode As Short = 2
+    ' EnMode as a number; Mode copies m_Mode here, and both start in CRC mode.
+    Public CommErrorMode As Short = ABCom.EnMode.EnCRC
     ' Source byte of every frame, set by Node.
     Public PLCNode As Short
 
