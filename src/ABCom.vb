@@ -535,19 +535,15 @@ Public Class ABCom
         ' the last device in element 1. It fires when more than 4 overruns have been counted,
         ' or when a transfer has been outstanding 2 seconds since RWdoneTimer. It returns at
         ' once in design mode.
-        Dim dtsts As Object
-        Dim dtsio As Object
         Dim BuffAdd() As Object
-        Dim BuffValue1() As Integer
         Dim GFIL As Integer
         Dim CurrTime As Date
         ReDim BuffAdd(10)
-        ReDim BuffValue1(155)
         If Me.DesignMode = True Then Exit Sub
         Dim ErrStr As String
         Dim ssc4 As Short
         Dim devz As Short
-        dtsio = 66 : dtsts = 76 : ErrStr = "Read error" : devz = 0
+        ErrStr = "Read error" : devz = 0
         ' ABReadPLCWait, ReadPLC and ReadPLCV also raise RWdoneCnts when their waits time out,
         ' so those overruns are reported here too.
         If RWdoneCnts > 4 Then
@@ -724,8 +720,8 @@ Public Class ABCom
     End Function
     ''' <summary>
     ''' Packs the string into 16-bit words with the first character in the high byte, appends a
-    ''' zero word, and writes them with ioType 0. ASCIIEncoding turns characters outside 0 to
-    ''' 127 into "?".
+    ''' zero word, and writes them as words. ASCIIEncoding turns characters outside 0 to 127
+    ''' into "?".
     ''' </summary>
     Public Function WritePLCString(ByRef pstr As String, ByRef WriteValueStr As String, Optional ByRef ReadSize As Short = 0) As Short
         Dim ColNum As Integer
@@ -735,7 +731,6 @@ Public Class ABCom
         Dim encoding1 As ASCIIEncoding
         Dim temp1 As Integer
         Dim i As Integer
-        Dim ioType As Short = 6
         Dim temp2 As Integer
         Dim tsTTime As String
         Dim ANB1 As Short
@@ -750,11 +745,9 @@ Public Class ABCom
             tsTTime = "DEMO TIMED OUT,  please contact Vender: "
             MsgBox(tsTTime)
         Else
-            ReDim AnB(300)
             encoding1 = New ASCIIEncoding
             AnB = encoding1.GetBytes(WriteValueStr)
             ColNum = encoding1.GetByteCount(WriteValueStr)
-            encoding1.GetBytes(WriteValueStr)
             ' Words needed: "ABC" has 3 bytes, giving 3 \ 2 + 3 Mod 2 = 2.
             ANB1 = CShort(ColNum \ 2 + ColNum Mod 2)
             Adat = 1
@@ -776,7 +769,6 @@ Public Class ABCom
             ' runs to 200, which limits the text to 398 characters.
             AnB2(Adat) = 0
             ReadSize = CShort(Adat)
-            ioType = 0
             WritePLCString = ABWritePLC(pstr, AnB2, ReadSize)
             StopScan = False
         End If
@@ -913,7 +905,6 @@ Public Class ABCom
         ' With quan 10 it sums the first four bytes, and a sum of 4 returns 252.
         Dim StoreLRC As Integer
         Dim kp As Short
-        Dim cpt As Integer
         For kp = 0 To (quan / 2 - 2)
             StoreLRC = StoreLRC + num(kp)
         Next kp
@@ -950,8 +941,6 @@ Public Class ABCom
     Public Function ReadModData(ByRef Address As Object, ByRef MData As Object, Optional ByRef NumOfReg As Short = 0) As Object
         Dim IndxStp As Short
         Dim Indx As Integer
-        Dim TData As Object
-        Dim Nreg As Short
         Dim IOffset As Integer
         ' A NumOfReg of 0 means one register, and MData is filled from index 1.
         IOffset = CInt(Address)
@@ -1028,7 +1017,7 @@ Public Class ABCom
         ' Bits 22 to 16 join the exponent, and And 127 drops the implicit bit 23. For 2.5 this
         ' gives 32, so dlong1 = 16416 and dlong2 = 0.
         dlong1 = TCount And 16711680  ' bits 23 to 16
-        dlong1 = CInt(dlong1 \ 65536)
+        dlong1 = dlong1 \ 65536
         dlong2 = TCount And 65535   ' bits 0 to 15
         dlong1 = (dlong1 And 127)
         dlong1 = mtemp Or dlong1
@@ -1042,7 +1031,6 @@ Public Class ABCom
         ' Reads four bytes big-endian, with ByteArr(0) most significant. UnsignedLong gets 0
         ' to 4294967295, and the result is the signed two's-complement value: FF FF FF FE
         ' gives 4294967294 and -2.
-        Dim dM4 As Double
         Dim dM3 As Double
         Dim dM2 As Double
         Dim dM1 As Double
@@ -1052,7 +1040,6 @@ Public Class ABCom
         Dim dNETM As Double
         Dim dNM As Double
         Dim dProd As Double
-        dM4 = 2147483647
         dM3 = 256 ^ 1
         dM2 = 256 ^ 2
         dM1 = 256 ^ 3
@@ -1076,17 +1063,12 @@ Public Class ABCom
         ' Writes the value as two 16-bit words, low word first and each word high byte first.
         ' 305419896 (hex 12345678) gives hex 56, 78, 12, 34 at StartByteIndex to
         ' StartByteIndex + 3. Negative values are first offset by 2^32, so -1 gives four 255s.
-        Dim dM4 As Double
         Dim dM3 As Double
         Dim dM2 As Double
         Dim dM1 As Double
         Dim dM0 As Double
-        Dim dM As Double
-        Dim dS As Double
-        Dim dNETM As Double
         Dim d1 As Double
         Dim d2 As Double
-        Dim d3 As Double
         Dim p0 As Double
         Dim p1 As Double
         Dim p2 As Double
@@ -1095,11 +1077,7 @@ Public Class ABCom
         Dim p4 As Double
         Dim p5 As Double
         Dim p6 As Double
-        Dim p7 As Double
-        Dim p8 As Double
-        Dim p9 As Double
 
-        dM4 = 2147483647
         dM3 = 256 ^ 1
         dM2 = 256 ^ 2
         dM1 = 256 ^ 3
@@ -1132,27 +1110,15 @@ Public Class ABCom
     Public Sub LongToUInteger(ByRef LongVar As Integer, ByRef UIntegerArr() As Integer, ByRef StartByteIndex As Short)
         ' Splits the value into a high word at StartByteIndex and a low word after it, each 0
         ' to 65535. 70000 gives 1 and 4464, and -1 gives 65535 and 65535.
-        Dim dM4 As Double
-        Dim dM3 As Double
         Dim dM2 As Double
-        Dim dM1 As Double
         Dim dM0 As Double
-        Dim dM As Double
-        Dim dS As Double
-        Dim dNETM As Double
         Dim d1 As Double
         Dim d2 As Double
-        Dim d3 As Double
-        Dim p5 As Double
-        Dim p6 As Double
         Dim p7 As Double
         Dim p8 As Double
 
 
-        dM4 = 2147483647
-        dM3 = 256 ^ 1
         dM2 = 256 ^ 2
-        dM1 = 256 ^ 3
         dM0 = 256 ^ 4
         d1 = LongVar
         If d1 < 0 Then
@@ -1171,7 +1137,6 @@ Public Class ABCom
     ' SignedIntToLongMod  -----------------------------------
     Public Sub SignedIntToLongMod(ByRef SgnIntr As Object, ByRef Lng1 As Integer)
         ' Maps a signed 16-bit value to 0 to 65535: -1 gives 65535, and 100 stays 100.
-        Dim Sint As Integer
         If SgnIntr < 0 Then
             Lng1 = CInt(65536 + SgnIntr)
         Else
@@ -1181,7 +1146,6 @@ Public Class ABCom
     ' LongToSIgnedIntMod  -----------------------------------
     Public Sub LongToSIgnedIntMod(ByRef Lng1 As Object, ByRef SgnIntr As Integer)
         ' Values above 32767 wrap down by 65536, so 65535 gives -1.
-        Dim Sint As Integer
         If Lng1 > 32767 Then
             SgnIntr = CInt(Lng1 - 65536)
         Else
@@ -1245,21 +1209,14 @@ Public Class ABCom
         ' keeps its count between calls until a reply with a zero status byte clears it.
         Static RespIdx As Short
         Dim vpind As Short
-        Dim cnt As Short
         Dim XSUM1 As Byte
         Dim XSUM2 As Byte
         Dim [CSByte](500) As Byte
         Dim NewListByte(500) As Byte
-        Dim OpStatus As Short
         Dim BmpRead As Short
         Dim TempByte1 As Short
         Dim TempByte2 As Short
-        Dim TempByte3 As Short
-        Dim TempByte4 As Short
-        Dim TempByte5 As Short
-        Dim TempByte6 As Short
         Dim CRCStat As Short
-        Dim CrcResult As Integer
         Dim StxFound As Short
         Dim pvlist As Short
         Dim ByteCnt As Short
@@ -1274,13 +1231,10 @@ Public Class ABCom
         Dim Temp1 As Short
         Dim Temp2 As Short
         Dim TempInt As Integer
-        Dim XLADD As Integer
         Dim DataStart As Short
         Dim LongRes As Short
         Dim StartTime As Date
-        Dim ReadValArray(4)
         Dim delta_seconds As Double
-        Dim ReadQuan As Short
         Dim TotalTime As TimeSpan
         Dim ibytes As Short
         Dim ikp As Short
@@ -1290,15 +1244,9 @@ Public Class ABCom
         RespIdx = RespIdx + 1
         ByteCnt = 1
         StartTime = Now
-        cnt = 0
         vpind = -1
 
         Do
-            If cnt = 0 Then
-                XLADD = 10
-            Else
-                XLADD = 0
-            End If
             ibytes = CShort(MSComm2.BytesToRead)
 
 
@@ -1363,19 +1311,16 @@ Public Class ABCom
                         ' is returned.
                         Case 6
                             If TempByte2 = -1 Then
-                                TempByte3 = -1
                                 TempIBytes = 6
                                 pvlist = -1
                             End If
                         Case 21
                             If TempByte2 = -1 Then
-                                TempByte5 = -1
                                 TempIBytes = 21
                                 pvlist = -1
                             End If
                         Case 5
                             If TempByte2 = -1 Then
-                                TempByte4 = -1
                                 TempIBytes = 5
                                 pvlist = -1
                             End If
@@ -1383,7 +1328,6 @@ Public Class ABCom
                         ' is not stored because the copy step above ran before StxFound was set.
                         Case 2
                             If TempByte2 = -1 Then
-                                TempByte6 = -1
                                 StxFound = -1
                                 TempByte2 = 0
                             End If
@@ -1399,7 +1343,6 @@ Public Class ABCom
                 End If
             Loop While pvlist = 0
 
-            cnt = 1
             TotalTime = Now - StartTime
             delta_seconds = TotalTime.TotalMilliseconds
             ' Now can step backwards when the system clock is set back. Restarting the window
@@ -1410,7 +1353,6 @@ Public Class ABCom
             End If
         Loop Until pvlist = -1 Or delta_seconds > 710
         If delta_seconds > 710 Then
-            ReadQuan = -1
             TempIBytes = 97 : RespStr = "ERRORTIMEOUT"
         ElseIf TempByte1 = -1 Then
             ' In CRC mode one more byte is read as the second check byte. With n bytes between
@@ -1432,7 +1374,7 @@ Public Class ABCom
                 If cellcnt > 2 Then
                     ' MakeCsCRCBin gets the buffer and cellcnt, and its two results are
                     ' compared with the two received check bytes.
-                    CrcResult = MakeCsCRCBin(NewListByte, cellcnt, XSUM1, XSUM2)
+                    MakeCsCRCBin(NewListByte, cellcnt, XSUM1, XSUM2)
                     If XSUM1 <> NewListByte(cellcnt) Or XSUM2 <> NewListByte(cellcnt + 1) Then
                         CRCX = 0
 
@@ -1522,10 +1464,6 @@ Public Class ABCom
                             Next ikp
                         End If
 
-                        ReadValArray(1) = pABMemType
-                        ReadValArray(2) = pABFileNum
-                        ReadValArray(3) = pABStartAdd
-                        ReadValArray(4) = pABWordIndex
                         If pABWordIndex > 0 Then
                             WI = pABWordIndex
                         Else
@@ -1598,10 +1536,6 @@ Public Class ABCom
                     End If
                 End If
             End If
-
-            If cellcnt > 10 Then
-                OpStatus = NewListByte(4)
-            End If
         End If
 
         DisplayReply = TempIBytes
@@ -1621,11 +1555,9 @@ Public Class ABCom
         Dim elem As Short
         Dim ind As Short
         Dim bufIdx As Short
-        Dim CommandIndx As Integer
         Dim DecVal As Integer
         Dim DecVal1 As Integer
         Dim DecVal2 As Integer
-        Dim BccBuf(125) As Byte
         Dim LnQua As Short
         Dim PLC_Adr As Short
         Dim MachAdr As Short
@@ -1635,7 +1567,6 @@ Public Class ABCom
         Dim Stat As Short
         Dim scSt As String
         Dim Str27 As String
-        Dim MsgBCC As String
         Dim AckCksum As String
         Dim CheckSum1 As Byte
         Dim CheckSum2 As Byte
@@ -1732,9 +1663,6 @@ Public Class ABCom
             ' count.
             If FileT = 138 Then
                 ReadSize = ReadSize * 2
-            End If
-            If FileT = 133 Then
-
             End If
         End If
         ' EnSLC500 and EnMicroLogix use the binary frame in AcknackID; EnPLC5 and EnUltra5000
@@ -2082,7 +2010,6 @@ Public Class ABCom
 
         Else
             ' This branch builds the body in Str27 only; it is copied into AcknackID below.
-            CommandIndx = 0
             Dim LStr As Integer
             Dim FName As String
 
@@ -2193,7 +2120,6 @@ Public Class ABCom
 
         ' ind is the number of bytes collected in AcknackID.
         bufIdx = 0
-        ind = 0
         ind = elem
 
         Dim bufa1(125) As Byte
@@ -2206,12 +2132,9 @@ Public Class ABCom
             For p = 2 To ind - 1
                 Str27 = Str27 + Chr(AcknackID(p))
             Next
-            MsgBCC = MakeBCC(Str27, AckCksum)
+            MakeBCC(Str27, AckCksum)
             CheckSum1 = Asc(AckCksum)
         End If
-
-        bufIdx = bufIdx
-
 
         ' The tail is DLE ETX, then CheckSum1 and, in CRC mode, CheckSum2. bufIdx ends as the
         ' total length passed to SendBytes.
@@ -2356,9 +2279,6 @@ Public Class ABCom
         ' A finished transfer also ends a pending write.
         If Wnext = -1 Then Wnext = 0 : ReadLockOut = False
 
-        Dim ResponseValue1(300) As Double
-
-
         ' With ReadScanLast set, no event is raised and the read flags stay as they are.
         If ReadScanLast = False Then
 
@@ -2397,17 +2317,12 @@ Public Class ABCom
         Dim RespByte As Byte
         Dim vpind As Short
         Dim OpStatus As Short
-        Dim TempByte5 As Short
-        Dim TempByte4 As Short
-        Dim TempByte3 As Short
         Dim TempByte2 As Short
-        Dim TempByte6 As Short
         Dim pvlist As Short
         Dim TempByte1 As Short
         Dim CRCStat As Short
         Dim StartTime As Date
         Dim delta_seconds As Double
-        Dim ReadQuan As Short
 
         StartTime = Now
         Do
@@ -2428,24 +2343,18 @@ Public Class ABCom
                             End If
                         Case 6
                             If TempByte2 = -1 Then
-                                TempByte3 = -1
-
                                 OpStatus = 6
 
                                 pvlist = -1
                             End If
                         Case 21
                             If TempByte2 = -1 Then
-                                TempByte5 = -1
-
                                 OpStatus = 21
 
                                 pvlist = -1
                             End If
                         Case 5
                             If TempByte2 = -1 Then
-                                TempByte4 = -1
-
                                 OpStatus = 5
 
                                 pvlist = -1
@@ -2474,12 +2383,7 @@ Public Class ABCom
             End If
         Loop Until pvlist = -1 Or delta_seconds > 710
         If delta_seconds > 710 Then
-            ReadQuan = -1
             OpStatus = 97
-        Else
-            If TempByte6 <> -1 Then
-            Else
-            End If
         End If
 
         ReadAck = OpStatus
@@ -2599,8 +2503,6 @@ Public Class ABCom
                         End If
                     ElseIf pABMemType = 13 Then
                         ResponseValueLcl(idxa) = ResponseValue(idxa)
-                    ElseIf pABMemType = 13 Then
-                        ResponseValueLcl(idxa) = ResponseValue(idxa)
                     Else
                         ' Uses the same word-index offset as the request: value idxa is word
                         ' idxa + RStat - 1.
@@ -2649,7 +2551,6 @@ Public Class ABCom
         Dim DataArr1(220) As Integer
         Dim CckVal As Single
         Dim ActionStat As Short
-        Dim ActionStat1 As Short
         Dim TempReal As Double
         Dim WriteStep As Short
         pstr = CStr(pstrV)
@@ -2674,7 +2575,7 @@ Public Class ABCom
                     WriteStep = 1
                     For IndxStp = 1 To CInt(ReadSize)
                         CckVal = ABValue(IndxStp)
-                        ActionStat1 = DecToLongFloatMod(CckVal, DecVal3, DecVal4)
+                        DecToLongFloatMod(CckVal, DecVal3, DecVal4)
 
                         If ABDriver.PubPLCType <> EnPLCType.EnPLC5 Then
                             DataArr1(WriteStep) = DecVal4
@@ -2691,7 +2592,7 @@ Public Class ABCom
                 Else
 
                     CckVal = CSng(ABValue)
-                    ActionStat1 = DecToLongFloatMod(CckVal, DecVal3, DecVal4)
+                    DecToLongFloatMod(CckVal, DecVal3, DecVal4)
                     DataArr1(1) = DecVal4
                     DataArr1(2) = DecVal3
                     ABValue1 = DataArr1
@@ -3154,13 +3055,9 @@ Public Class ABCom
     '  END COMMUNICATION FUNCTIONS
     '  ====================================
     Private Function ReadFloatPLC(ByRef Addr As String, ByRef ReadValue As Object, Optional ByRef ReadSize As Object = Nothing) As Short
-        Dim ioType As Integer
-        Dim ABValue(10) As Object
 
     End Function
     Private Function WriteFloatPLC(ByRef pstr As String, ByRef ABValue As Object, Optional ByRef ReadSize As Object = Nothing) As Short
-        Dim ioType As Integer
-        Dim WriteValue(10) As Object
         If IsNothing(ReadSize) Then ReadSize = 1
 
         WriteFloatPLC = ABWritePLC(pstr, ABValue, ReadSize, True)
@@ -3220,8 +3117,6 @@ Public Class ABCom
     End Sub
     ' EventComComplete Event
     Public Sub EventComComplete()
-        Dim LCount As Integer
-        Dim localCnt As Short
 
     End Sub
     ' ReceiveCommAB  -----------------------------------
@@ -3263,7 +3158,6 @@ Public Class ABCom
         Dim ABLcFileNum As Integer
         Dim ABLcStartAdd As Integer
         Dim ABLcBit As Integer
-        Dim ABLcWordIndex As Integer
         Dim FloatType As Short
         Dim CL As String
         Dim ActStat As Short
@@ -3370,7 +3264,6 @@ Public Class ABCom
         Dim ABLcFileNum As Integer
         Dim ABLcStartAdd As Integer
         Dim ABLcBit As Integer
-        Dim ABLcWordIndex As Integer
         Dim FloatType As Short
         Dim CL As String
         Dim ActStat As Short
