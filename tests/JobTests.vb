@@ -1,10 +1,10 @@
 Imports System.Drawing.Design
 
-' One test a job of JOBS.md, each through ABCom on a shown form against the stand-in PLC.
+' One test a job, each through ABCom on a shown form against the stand-in PLC.
 Public Class JobTests
 
     <Fact>
-    Public Sub J1_LoadsHiddenAtItsFixedSizeWithItsBitmaps()
+    Public Sub LoadsHiddenAtItsFixedSizeWithItsBitmaps()
         Using b As New Bench(Open:=False)
             Assert.False(b.Com.Visible)
             b.Com.SizeRes(200, 100)
@@ -16,7 +16,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J2_SetsTheLinkAndOpensItOnce()
+    Public Sub SetsTheLinkAndOpensItOnce()
         Using b As New Bench("COM2", Open:=False)
             b.Com.CommBaudRate = 19200
             b.Com.CommDataBits = 7
@@ -45,7 +45,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_ReadsWordsFloatsBitsTimerWordsAndStrings()
+    Public Sub ReadsWordsFloatsBitsTimerWordsAndStrings()
         Using b As New Bench
             b.Com.WritePLC("N7:20", {0, 308, -2}, 2)
             b.Com.WritePLC("F8:1", {0, 2.5, -1.25}, 2)
@@ -69,7 +69,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J4_ReportsNonBlockingReadsByEvent()
+    Public Sub ReportsNonBlockingReadsByEvent()
         Using b As New Bench
             b.Com.WritePLC("N7:30", {0, 7, 9}, 2)
             b.Com.WriteStringPLC("ST9:1", {"", "Pump"}, 1)
@@ -92,7 +92,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J5_WritesBitsAndTextPackedIntoWords()
+    Public Sub WritesBitsAndTextPackedIntoWords()
         Using b As New Bench
             Dim Word(1), Words(3) As Double
             b.Com.WritePLC("B3:1", {0, 1}, 1)
@@ -112,7 +112,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J6_UsesTagNamesFromTheTagFile()
+    Public Sub UsesTagNamesFromTheTagFile()
         Using b As New Bench
             b.Com.mains()
             Assert.Equal("F8:0", b.Com.TagAddressFromName("Speed"))
@@ -133,7 +133,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J7_PutsAddressAndNodeInTheHeaderAndControlsTheRS485Line()
+    Public Sub PutsAddressAndNodeInTheHeaderAndControlsTheRS485Line()
         Df1Plc.At("COM4").Station = 16
         Using b As New Bench("COM4")
             b.Com.Address = 16
@@ -153,7 +153,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J8_WatchdogReportsAReadNobodyAnswers()
+    Public Sub WatchdogReportsAReadNobodyAnswers()
         Using b As New Bench
             b.Com.Address = 9
             Dim Value(1) As Double
@@ -166,7 +166,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J9_TalksToTheModemAndReadsTheRawPort()
+    Public Sub TalksToTheModemAndReadsTheRawPort()
         Using b As New Bench
             b.Com.SendToCommMod("ATZ" & vbCr)
             Assert.True(b.WaitFor(Function() b.Modem.Count > 0))
@@ -183,7 +183,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J10_ConvertsFloatsWordsAndBytes()
+    Public Sub ConvertsFloatsWordsAndBytes()
         Using b As New Bench(Open:=False)
             Dim High, Low As Integer
             b.Com.DecToLongFloatMod(-2.5, High, Low)
@@ -208,7 +208,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J11_ShowsAndClosesTheAboutBox()
+    Public Sub ShowsAndClosesTheAboutBox()
         Using b As New Bench(Open:=False)
             Using Watch As New DialogWatch(b.Host)
                 b.Com.ShowAboutBox()
@@ -219,7 +219,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J12_OffersTheBaudRatesInAPropertyGrid()
+    Public Sub OffersTheBaudRatesInAPropertyGrid()
         Dim Editor As New SelectedEditor
         Dim Editing As New GridEditing("CommBaudRate", 19200)
         Assert.Equal(UITypeEditorEditStyle.DropDown, Editor.GetEditStyle(Editing))
@@ -229,7 +229,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J13_StopsReadsAndWritesTwoHoursAfterLoad()
+    Public Sub StopsReadsAndWritesTwoHoursAfterLoad()
         Using b As New Bench
             ABDriver.DemoTime = Now.AddHours(-3)
             Using Watch As New DialogWatch(b.Host)
@@ -243,7 +243,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J14_KeepsTheRegisterTable()
+    Public Sub KeepsTheRegisterTable()
         Using b As New Bench(Open:=False)
             b.Com.SetModData(0, 5)
             b.Com.SetModData(1, 6)
