@@ -1214,11 +1214,11 @@ Public Class ABCom
         Dim [CSByte](500) As Byte
         Dim NewListByte(500) As Byte
         Dim BmpRead As Short
-        Dim TempByte1 As Short
-        Dim TempByte2 As Short
+        Dim EtxFound As Short
+        Dim DleFound As Short
         Dim CRCStat As Short
         Dim StxFound As Short
-        Dim pvlist As Short
+        Dim ScanDone As Short
         Dim ByteCnt As Short
         Dim bcntr As Byte
         Dim ReadArr(10) As Byte
@@ -1288,60 +1288,60 @@ Public Class ABCom
                         ' therefore comes out as a single 16. The flag also marks the next
                         ' byte as a control byte.
                         Case 16
-                            If TempByte2 = 0 Then
-                                TempByte2 = -1
+                            If DleFound = 0 Then
+                                DleFound = -1
                                 If StxFound = -1 Then
                                     NewListByte(cellcnt) = 0
                                     cellcnt = cellcnt - 1
                                 End If
                             Else
-                                TempByte2 = 0
+                                DleFound = 0
                             End If
                         ' DLE ETX ends the data. CRCStat switches the loop so that exactly one
                         ' more byte, the first check byte, is stored before leaving.
                         Case 3
-                            If TempByte2 = -1 Then
-                                TempByte1 = -1
+                            If DleFound = -1 Then
+                                EtxFound = -1
                                 TempIBytes = 3
 
                                 CRCStat = -1
                             End If
-                        ' DLE 6, DLE 21 or DLE 5 inside the reply end the scan. TempByte1
+                        ' DLE 6, DLE 21 or DLE 5 inside the reply end the scan. EtxFound
                         ' stays 0, so no checksum or data step runs and the byte value itself
                         ' is returned.
                         Case 6
-                            If TempByte2 = -1 Then
+                            If DleFound = -1 Then
                                 TempIBytes = 6
-                                pvlist = -1
+                                ScanDone = -1
                             End If
                         Case 21
-                            If TempByte2 = -1 Then
+                            If DleFound = -1 Then
                                 TempIBytes = 21
-                                pvlist = -1
+                                ScanDone = -1
                             End If
                         Case 5
-                            If TempByte2 = -1 Then
+                            If DleFound = -1 Then
                                 TempIBytes = 5
-                                pvlist = -1
+                                ScanDone = -1
                             End If
                         ' DLE STX starts collection and clears the DLE flag. The STX byte itself
                         ' is not stored because the copy step above ran before StxFound was set.
                         Case 2
-                            If TempByte2 = -1 Then
+                            If DleFound = -1 Then
                                 StxFound = -1
-                                TempByte2 = 0
+                                DleFound = 0
                             End If
                         ' Any ordinary byte clears the pending DLE flag.
                         Case Else
-                            TempByte2 = 0 ' continue to read
+                            DleFound = 0 ' continue to read
 
                     End Select
                 Else
                     ' Once DLE ETX has been seen, the next byte ends the scan whatever its
                     ' value.
-                    pvlist = -1
+                    ScanDone = -1
                 End If
-            Loop While pvlist = 0
+            Loop While ScanDone = 0
 
             TotalTime = Now - StartTime
             delta_seconds = TotalTime.TotalMilliseconds
@@ -1351,10 +1351,10 @@ Public Class ABCom
                 StartTime = Now
                 delta_seconds = 0
             End If
-        Loop Until pvlist = -1 Or delta_seconds > 710
+        Loop Until ScanDone = -1 Or delta_seconds > 710
         If delta_seconds > 710 Then
             TempIBytes = 97 : RespStr = "ERRORTIMEOUT"
-        ElseIf TempByte1 = -1 Then
+        ElseIf EtxFound = -1 Then
             ' In CRC mode one more byte is read as the second check byte. With n bytes between
             ' DLE STX and DLE ETX, cellcnt is n + 2 (data, ETX, first check byte). The two
             ' check bytes sit at cellcnt and cellcnt + 1.
@@ -2317,9 +2317,9 @@ Public Class ABCom
         Dim RespByte As Byte
         Dim vpind As Short
         Dim OpStatus As Short
-        Dim TempByte2 As Short
-        Dim pvlist As Short
-        Dim TempByte1 As Short
+        Dim DleFound As Short
+        Dim ScanDone As Short
+        Dim EtxFound As Short
         Dim CRCStat As Short
         Dim StartTime As Date
         Dim delta_seconds As Double
@@ -2330,7 +2330,7 @@ Public Class ABCom
             If TempIBytes > 0 Then
                 RespByte = CByte(MSComm2.ReadByte)
 
-                If TempByte1 = -1 Then
+                If EtxFound = -1 Then
                     vpind = vpind + 1
                     [CSByte](vpind) = RespByte
                 End If
@@ -2338,42 +2338,42 @@ Public Class ABCom
                 If CRCStat = 0 Then
                     Select Case RespByte
                         Case 16
-                            If TempByte2 = 0 Then
-                                TempByte2 = -1
+                            If DleFound = 0 Then
+                                DleFound = -1
                             End If
                         Case 6
-                            If TempByte2 = -1 Then
+                            If DleFound = -1 Then
                                 OpStatus = 6
 
-                                pvlist = -1
+                                ScanDone = -1
                             End If
                         Case 21
-                            If TempByte2 = -1 Then
+                            If DleFound = -1 Then
                                 OpStatus = 21
 
-                                pvlist = -1
+                                ScanDone = -1
                             End If
                         Case 5
-                            If TempByte2 = -1 Then
+                            If DleFound = -1 Then
                                 OpStatus = 5
 
-                                pvlist = -1
+                                ScanDone = -1
                             End If
                         Case 7, 9, 10, 11, 12, 13, 14, 15, 17, 19, 20
-                            If TempByte2 = -1 Then
-                                pvlist = -1 : OpStatus = 97
+                            If DleFound = -1 Then
+                                ScanDone = -1 : OpStatus = 97
                             End If
-                            pvlist = -1
+                            ScanDone = -1
                             OpStatus = RespByte
                         Case Else
-                            If TempByte2 = -1 Then
-                                pvlist = -1 : OpStatus = 97
+                            If DleFound = -1 Then
+                                ScanDone = -1 : OpStatus = 97
                             End If
-                            pvlist = -1
+                            ScanDone = -1
                             OpStatus = RespByte
                     End Select
                 Else
-                    pvlist = -1
+                    ScanDone = -1
                 End If
             End If
             delta_seconds = (Now - StartTime).TotalMilliseconds
@@ -2381,7 +2381,7 @@ Public Class ABCom
                 StartTime = Now
                 delta_seconds = 0
             End If
-        Loop Until pvlist = -1 Or delta_seconds > 710
+        Loop Until ScanDone = -1 Or delta_seconds > 710
         If delta_seconds > 710 Then
             OpStatus = 97
         End If
