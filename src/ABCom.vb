@@ -1443,7 +1443,7 @@ Public Class ABCom
                                 DataRespArr(RespIdx, ReturnedTNS) = DecVal2 * 256 + DecVal1
 
                                 If pABMemType = 7 Then
-                                    LongToSIgnedInt(DataRespArr(RespIdx, ReturnedTNS), DataRespArr(RespIdx, ReturnedTNS))
+                                    LongToSignedInt(DataRespArr(RespIdx, ReturnedTNS), DataRespArr(RespIdx, ReturnedTNS))
                                 End If
                             Next
                         Else
@@ -1455,11 +1455,11 @@ Public Class ABCom
                                 DecVal1 = NewListByte(ikp)
                                 DecVal2 = NewListByte(ikp + 1)
                                 DataRespArr(RespIdx, ReturnedTNS) = DecVal2 * 256 + DecVal1
-                                ' Memory type 7 words are passed through LongToSIgnedInt in
+                                ' Memory type 7 words are passed through LongToSignedInt in
                                 ' place.
                                 If pABMemType = 7 Then
                                     TempInt = DataRespArr(RespIdx, ReturnedTNS)
-                                    LongToSIgnedInt(TempInt, DataRespArr(RespIdx, ReturnedTNS))
+                                    LongToSignedInt(TempInt, DataRespArr(RespIdx, ReturnedTNS))
                                 End If
                             Next ikp
                         End If

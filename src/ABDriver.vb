@@ -68,8 +68,8 @@ Module ABDriver
         DecVal = CInt(2 ^ Bit)
     End Sub
 
-    ' LongToSIgnedInt  -----------------------------------
-    Public Sub LongToSIgnedInt(ByRef Lng1 As Integer, ByRef SgnIntr As Integer)
+    ' LongToSignedInt  -----------------------------------
+    Public Sub LongToSignedInt(ByRef Lng1 As Integer, ByRef SgnIntr As Integer)
         ' 65535 gives -1. Lng1 and SgnIntr may be the same array element.
         If Lng1 > 32767 Then
             SgnIntr = Lng1 - 65536
