@@ -3175,7 +3175,6 @@ Public Class ABCom
 
         If ReadSize = 0 Then ReadSize = 1
         On Error Resume Next
-        Dim chtp As Short
 
         If InStr(Address, ":") > 0 Or InStr(Address, "/") > 0 Then
             CL = Address
@@ -3223,7 +3222,7 @@ Public Class ABCom
 
         End If
 
-        ReadPLCNW = chtp
+        ReadPLCNW = 0
 
     End Function
     '  ABReadPLCNW Subroutine
@@ -3280,7 +3279,6 @@ Public Class ABCom
 
         If ReadSize = 0 Then ReadSize = 1
         On Error Resume Next
-        Dim chtp As Short
         If InStr(Address, ":") > 0 Or InStr(Address, "/") > 0 Then
             CL = Address
         Else
@@ -3326,7 +3324,7 @@ Public Class ABCom
 
         End If
 
-        ReadDevice = chtp
+        ReadDevice = 0
 
     End Function
     ' ReadString  -----------------------------------
